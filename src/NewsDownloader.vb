@@ -190,8 +190,7 @@ Public MustInherit Class NewsDownloader
         End If
     End Sub
     Private Sub DownloadNewsMP3(filePath As String)
-        Dim newsStream As Stream = GetNewsAudioFromAPI()
-        Using fileStream As New FileStream(filePath, FileMode.Create)
+        Using newsStream As Stream = GetNewsAudioFromAPI(), fileStream As New FileStream(filePath, FileMode.Create)
             newsStream.CopyTo(fileStream)
             fileStream.Flush()
         End Using
