@@ -131,9 +131,8 @@ Public MustInherit Class NewsDownloader
         End If
         Me._IsBusy = True
         ' Returns once the worker is queued. The result arrives later through DownloadSuccess or
-        ' DownloadError.
+        ' DownloadError, and IsBusy stays True until then.
         Me.Download_Async()
-        Me._IsBusy = False
     End Sub
     Private Sub Download_Async()
         RaiseEvent DownloadStarting(Me, New EventArgs())
@@ -149,10 +148,11 @@ Public MustInherit Class NewsDownloader
     ''' NewsDownloaderException, and success leaves e.Result as Nothing.
     ''' </summary>
     Private Sub DownloadAsyncDoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
+        Dim tempFilePath As String = Nothing
         Try
             ' Downloading to a temporary file first means a failed download never deletes the
             ' existing target.
-            Dim tempFilePath As String = GetTemporaryDownloadFilePath()
+            tempFilePath = GetTemporaryDownloadFilePath()
             Me.DownloadNewsMP3(tempFilePath)
             ReplaceExistingNewsMP3(Me.DownloadTargetPath, tempFilePath)
         Catch ex As NewsDownloaderException
@@ -172,9 +172,13 @@ Public MustInherit Class NewsDownloader
                 NewsLog.LogError(Me.DownloadTargetPath, "Unable to update news", ex)
             End If
             e.Result = New NewsDownloaderException(NewsDownloaderUrlResultType.Unknown, "Unable to update news.", ex)
+        Finally
+            ' A failed attempt leaves no partial temporary file behind.
+            If tempFilePath IsNot Nothing Then File.Delete(tempFilePath)
         End Try
     End Sub
     Private Sub DownloadAsyncCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
+        Me._IsBusy = False
         If e.Result Is Nothing Then
             Me.LastDownloaded = Date.Now
             RaiseEvent DownloadSuccess(Me, New EventArgs())
@@ -215,8 +219,8 @@ Public MustInherit Class NewsDownloader
         Return Nothing
     End Function
     Private Shared Sub ReplaceExistingNewsMP3(finalOutputFile As String, temporaryFile As String)
-        If Not Directory.Exists(Path.GetDirectoryName(finalOutputFile)) Then
-            Directory.CreateDirectory(Path.GetDirectoryName(finalOutputFile))
+        If Not Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(finalOutputFile))) Then
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(finalOutputFile)))
         End If
         ' File.Move fails when the destination exists, so the old file is deleted first. For a
         ' moment the target is absent.

@@ -113,8 +113,11 @@ Public Class NewsDownloaderTests
 
     <Fact>
     Public Sub DownloadWritesTheBulletinToTheTargetReplacingTheOldOne()
+        ' As in a Windows Forms program, completion waits for the UI thread's message pump.
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         WriteBulletin(1, 2, 3)
         _Downloader.Download()
+        Assert.Throws(Of InvalidOperationException)(Sub() _Downloader.Download())
         Assert.Equal({"Starting", "Success"}, WaitForEvents(2, 10))
         Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(_TargetPath))
         Assert.True(_Downloader.LastDownloaded.HasValue)
@@ -122,6 +125,21 @@ Public Class NewsDownloaderTests
         _Downloader.Download()
         WaitForEvents(4, 10)
         Assert.Equal(New Byte() {4, 5}, File.ReadAllBytes(_TargetPath))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadToABareFileNameWritesItInTheCurrentFolder()
+        WriteBulletin(1, 2, 3)
+        Dim folder = Environment.CurrentDirectory
+        Environment.CurrentDirectory = _Folder
+        Try
+            _Downloader.DownloadTargetPath = "SA.mp3"
+            _Downloader.Download()
+            Assert.Equal({"Starting", "Success"}, WaitForEvents(2, 10))
+            Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(Path.Combine(_Folder, "SA.mp3")))
+        Finally
+            Environment.CurrentDirectory = folder
+        End Try
     End Sub
 
     <Fact>
