@@ -95,7 +95,7 @@ Public MustInherit Class NewsDownloader
     Private Function CreateDownloadTimer() As Timer
         ' Polls once a second. The schedule itself lives in the time manager.
         Dim timer As New Timer With {.Interval = 1000, .Enabled = False}
-        AddHandler timer.Tick, AddressOf Trigger_DownloadTimerTick
+        AddHandler timer.Tick, AddressOf DownloadTimer_Tick
         Return timer
     End Function
     Public Sub StartMonitoring()
@@ -132,9 +132,9 @@ Public MustInherit Class NewsDownloader
         Me._IsBusy = True
         ' Returns once the worker is queued. The result arrives later through DownloadSuccess or
         ' DownloadError, and IsBusy stays True until then.
-        Me.Download_Async()
+        Me.DownloadAsync()
     End Sub
-    Private Sub Download_Async()
+    Private Sub DownloadAsync()
         RaiseEvent DownloadStarting(Me, New EventArgs())
         Dim backgroundWorker As New System.ComponentModel.BackgroundWorker()
         AddHandler backgroundWorker.DoWork, AddressOf DownloadAsyncDoWork
@@ -233,7 +233,7 @@ Public MustInherit Class NewsDownloader
         End If
     End Sub
     Public Property Enabled As Boolean = False
-    Private Sub Trigger_DownloadTimerTick(sender As Object, e As EventArgs)
+    Private Sub DownloadTimer_Tick(sender As Object, e As EventArgs)
         If Me.CanDownload Then
             ' The timer is stopped so ticks cannot re-enter while the download is being started.
             Me.PauseMonitoring()
