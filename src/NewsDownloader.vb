@@ -36,7 +36,7 @@ Public MustInherit Class NewsDownloader
                 ' LastDownloaded.HasValue to tell the two apart.
                 Return Date.Now - LastDownloaded.Value
             Else
-                Return New TimeSpan(0)
+                Return TimeSpan.Zero
             End If
         End Get
     End Property
@@ -45,7 +45,7 @@ Public MustInherit Class NewsDownloader
             If LastError.HasValue Then
                 Return Date.Now - LastError.Value
             Else
-                Return New TimeSpan(0)
+                Return TimeSpan.Zero
             End If
         End Get
     End Property
@@ -73,7 +73,7 @@ Public MustInherit Class NewsDownloader
         End Set
     End Property
     Private _DownloadTimer As Timer
-    Private ReadOnly Property CanDownload
+    Private ReadOnly Property CanDownload As Boolean
         Get
             ' All four conditions must hold, and Enabled defaults to False, so StartMonitoring
             ' alone never triggers a download.
